@@ -490,6 +490,7 @@ Public Class mclsTANAKAN_SUB
     Public Function FncTANAKAN_SUB_Count() As Boolean
 
         FncTANAKAN_SUB_Count = True
+        Call sub接続開始(Application.StartupPath)
         mstrSQL = ""
         mstrSQL &= " SELECT COUNT(*) FROM  TANAKAN "
         mstrSQL &= "   WHERE  KAISYA = " & mintKAISYA
@@ -506,6 +507,7 @@ Public Class mclsTANAKAN_SUB
             FncTANAKAN_SUB_Count = False
         End If
         drdMate.Close()
+        Call sub接続終了()
     End Function
 
     Public Function FncTANAKAN_SUB_Table_Get(ByRef dtbTable As DataTable) As Boolean
