@@ -196,13 +196,14 @@ Public Class mclsTANAKAN_SUB
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function fncTANAKAN_MT1251_SET(ByVal dtbTable As DataTable) As Boolean
-        fncTANAKAN_MT1251_SET = True
+        fncTANAKAN_MT1251_SET = False
         mintCount = 0
         Call sub接続開始(Application.StartupPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
             If FncTANAKAN_MT1251_Sub(dtbTable) = True Then
                 Call mtrnOracle.Commit()
+                fncTANAKAN_MT1251_SET = True
             End If
         End If
         Call sub接続終了()
@@ -309,9 +310,10 @@ Public Class mclsTANAKAN_SUB
         Call sub接続開始(Application.StartupPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
-            Call FncTANAKAN_SET_SK2512(strTenpoSql, strKisetuSql, strDateSql)
-            Call mtrnOracle.Commit()
-            FncTANAKAN_SET_SK2512_Go = True
+            If FncTANAKAN_SET_SK2512(strTenpoSql, strKisetuSql, strDateSql) = True Then
+                Call mtrnOracle.Commit()
+                FncTANAKAN_SET_SK2512_Go = True
+            End If
         End If
         Call sub接続終了()
     End Function
@@ -351,13 +353,14 @@ Public Class mclsTANAKAN_SUB
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function fncTANAKAN_SK5997_SET(ByVal dtbTable As DataTable) As Boolean
-        fncTANAKAN_SK5997_SET = True
+        fncTANAKAN_SK5997_SET = False
         mintCount = 0
         Call sub接続開始(Application.StartupPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
             If FncTANAKAN_SK5997_Sub(dtbTable) = True Then
                 Call mtrnOracle.Commit()
+                fncTANAKAN_SK5997_SET = True
             End If
         End If
         Call sub接続終了()
@@ -401,13 +404,14 @@ Public Class mclsTANAKAN_SUB
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function fncTANAKAN_SK5998_SET(ByVal dtbTable As DataTable) As Boolean
-        fncTANAKAN_SK5998_SET = True
+        fncTANAKAN_SK5998_SET = False
         mintCount = 0
         Call sub接続開始(Application.StartupPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
             If FncTANAKAN_SK5998_Sub(dtbTable) = True Then
                 Call mtrnOracle.Commit()
+                fncTANAKAN_SK5998_SET = True
             End If
         End If
         Call sub接続終了()
@@ -452,13 +456,14 @@ Public Class mclsTANAKAN_SUB
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function fncTANAKAN_集計明細_SET(ByVal strSQL_Where As String, ByVal blnGBUMON As Boolean) As Boolean
-        fncTANAKAN_集計明細_SET = True
+        fncTANAKAN_集計明細_SET = False
         mintCount = 0
         Call sub接続開始(Application.StartupPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
             If FncTANAKAN_集計明細_Sub(strSQL_Where, blnGBUMON) = True Then
                 Call mtrnOracle.Commit()
+                fncTANAKAN_集計明細_SET = True
             End If
         End If
         Call sub接続終了()
@@ -506,7 +511,7 @@ Public Class mclsTANAKAN_SUB
         Else
             FncTANAKAN_SUB_Count = False
         End If
-        drdMate.Close()
+        If drdMate IsNot Nothing Then drdMate.Close()
         Call sub接続終了()
     End Function
 
@@ -539,7 +544,7 @@ Public Class mclsTANAKAN_SUB
             FncTANAKAN_SUB_Table_Get = False
         End Try
 
-        If drdMate.IsClosed = False Then
+        If drdMate IsNot Nothing AndAlso drdMate.IsClosed = False Then
             drdMate.Close()
         End If
 
@@ -597,11 +602,11 @@ Public Class mclsTANAKAN_SUB
             .mstrPATH = strPath
             If .pfc共通開始(True) = False Then
                 MsgBox("プログラム開始できませんでした。強制終了いたします。")
-                Exit Sub
+                Environment.Exit(1)
             End If
             If .pfcDBOpen() = False Then
                 MsgBox("データベースに接続できませんでした。強制終了いたします。")
-                Exit Sub
+                Environment.Exit(1)
             End If
             mcnnMate = .mcnnMate
         End With
@@ -614,7 +619,7 @@ Public Class mclsTANAKAN_SUB
             Call .psb共通終了()
             .mcnnMate.Close()
         End With
-        mobjcommDB = Nothing
+        mobjcommDB = New clsCommDB.mclsCommDB
     End Sub
 
     Public Function fncTANAKAN_SUB_SET(ByVal strPath As String, _
@@ -625,9 +630,10 @@ Public Class mclsTANAKAN_SUB
         Call sub接続開始(strPath)
         mtrnOracle = mcnnMate.BeginTransaction
         If FncTANAKAN_SUB_Delete() = True Then
-            Call fncTANAKAN_SUB_Insert_JAN(strTenpoSql, strKisetuSql, strDateSql)
-            Call mtrnOracle.Commit()
-            fncTANAKAN_SUB_SET = True
+            If fncTANAKAN_SUB_Insert_JAN(strTenpoSql, strKisetuSql, strDateSql) = True Then
+                Call mtrnOracle.Commit()
+                fncTANAKAN_SUB_SET = True
+            End If
         End If
         Call sub接続終了()
     End Function

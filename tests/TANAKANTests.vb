@@ -174,8 +174,8 @@ Public Class TANAKANTests
 
     <Fact>
     Public Sub Count_gives_the_rows_a_job_registered_for_the_key()
-        fncNew().FncTANAKAN_SET_MT0223_Go(fncStores())
         Dim objTANAKAN As mclsTANAKAN_SUB = fncNew()
+        objTANAKAN.FncTANAKAN_SET_MT0223_Go(fncStores())
 
         Assert.True(objTANAKAN.FncTANAKAN_SUB_Count())
         Assert.Equal(2, objTANAKAN.mintCount)
@@ -192,13 +192,26 @@ Public Class TANAKANTests
     End Sub
 
     <Fact>
-    Public Sub A_failing_statement_is_rolled_back_and_logged_with_program_id_and_SQL()
+    Public Sub A_failing_statement_is_rolled_back_reported_as_False_and_logged_with_program_id_and_SQL()
         subInsert("TANAKAN", 1, 1, 1, 8, 0, 4909999999991L, 1, 0)
 
-        fncNew().fncTANAKAN_集計明細_SET(" WHERE A.NOSUCH = 1", True)
+        Assert.False(fncNew().fncTANAKAN_集計明細_SET(" WHERE A.NOSUCH = 1", True))
 
         Assert.Equal("8,0,4909999999991,1,0", fncRows())
         Assert.Contains(File.ReadAllLines(mstrLOG), Function(l) l.Contains("ERR clsTANAKAN_SUB ") AndAlso l.Contains("FROM SYOHN A  WHERE A.NOSUCH = 1"))
+
+        ' As a key on TANAKAN would, the database refuses the same row twice.
+        subExec("CREATE UNIQUE INDEX TANAKAN_KEY ON TANAKAN (KAISYA, TENPO, TNMTNO, TTENPO, TJAN)")
+        subInsert("SYOHN", 1, 1, 10, 4901234567890L, 0, 0, 2, 20260601)
+        subInsert("SYOHN", 1, 1, 10, 4901234567890L, 0, 0, 2, 20260601)
+        Dim dtbTwice As DataTable = fncTable("TENPO,SYOHN,JAN,GTENPO,TENPOJAN_KOSU,GSYOHN", "1,2,2,1,0,2", "1,2,2,1,0,2")
+
+        Assert.False(fncNew().fncTANAKAN_MT1251_SET(dtbTwice))
+        Assert.False(fncNew().fncTANAKAN_SK5997_SET(dtbTwice))
+        Assert.False(fncNew().fncTANAKAN_SK5998_SET(dtbTwice))
+        Assert.False(fncNew().FncTANAKAN_SET_SK2512_Go("= 1", "= 2", "> 0"))
+        Assert.False(fncNew().fncTANAKAN_SUB_SET(Application.StartupPath, " AND TENPO = 1", "", ""))
+        Assert.Equal("8,0,4909999999991,1,0", fncRows())
     End Sub
 
 End Class
