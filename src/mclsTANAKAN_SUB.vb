@@ -50,7 +50,6 @@ Public Class mclsTANAKAN_SUB
         Call sub接続終了()
     End Function
     Public Function FncTANAKAN_SET_MT0221() As Boolean
-        Dim strWhere As String = ""
         mstrSQL = " INSERT INTO TANAKAN "
         mstrSQL &= "          ( KAISYA ,"
         mstrSQL &= "            TENPO  ,"
@@ -320,7 +319,6 @@ Public Class mclsTANAKAN_SUB
     Public Function FncTANAKAN_SET_SK2512(ByVal strTenpoSql As String, _
                                ByVal strKisetuSql As String, _
                                ByVal strDateSql As String) As Boolean
-        Dim strWhere As String = ""
         mstrSQL = " INSERT INTO TANAKAN "
         mstrSQL &= "          ( KAISYA ,"
         mstrSQL &= "            TENPO  ,"
@@ -580,7 +578,6 @@ Public Class mclsTANAKAN_SUB
 
     End Function
     Private Function fncsql_write_Exec() As Boolean
-        Dim intRecCount As Integer
         Try
             With mcmdMate
                 .CommandType = CommandType.Text
@@ -588,7 +585,7 @@ Public Class mclsTANAKAN_SUB
                 .Connection = mcnnMate
             End With
             mcmdMate.Transaction = mtrnOracle
-            intRecCount = mcmdMate.ExecuteNonQuery
+            Call mcmdMate.ExecuteNonQuery()
             Return True
         Catch ex As Exception
             Call mtrnOracle.Rollback()
@@ -641,7 +638,6 @@ Public Class mclsTANAKAN_SUB
     Public Function fncTANAKAN_SUB_Insert_JAN(ByVal strTenpoSql As String, _
                                ByVal strKisetuSql As String, _
                                ByVal strDateSql As String) As Boolean
-        Dim strWhere As String = ""
         mstrSQL = " INSERT INTO TANAKAN "
         mstrSQL &= "          ( KAISYA ,"
         mstrSQL &= "            TENPO  ,"
