@@ -503,7 +503,7 @@ Public Class mclsTANAKAN_SUB
         If fncSQL_Read_Exec(mstrSQL) = True Then
             With drdMate
                 If .Read = True Then
-                    mintCount = .Item(0).ToString
+                    mintCount = .Item(0)
                 End If
             End With
         Else
@@ -534,7 +534,6 @@ Public Class mclsTANAKAN_SUB
                 .Connection = mcnnMate
             End With
             drdMate = mcmdMate.ExecuteReader
-            dtbTable.Clear()
             dtbTable.Load(drdMate, LoadOption.OverwriteChanges)
 
         Catch ex As Exception
